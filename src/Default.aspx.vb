@@ -6,6 +6,7 @@ Public Class _Default
    ''' </summary>
    Public TimeStampType As Integer = 0
    Public LastErrorString As String = ""
+   Private pfx As Object = CreateObject("Selravio.Pfx")
    Public Overloads ReadOnly Property LastSelravioError() As String
       Get
          On Error Resume Next
@@ -119,6 +120,20 @@ Public Class _Default
          Return re
       End Get
    End Property
+
+   ''' <summary>
+   ''' The posted TimeStampReq is answered with its TimeStampResp, or with LastSelravioError as text
+   ''' </summary>
+   Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+      Dim re() As Byte = TSR(Request.BinaryRead(Request.TotalBytes))
+      If re.Length > 0 Then
+         Response.ContentType = "application/timestamp-reply"
+         Response.BinaryWrite(re)
+      Else
+         Response.ContentType = "text/plain"
+         Response.Write(LastSelravioError)
+      End If
+   End Sub
 
    ''' <summary>
    ''' One byte per character via Asc. An empty string gives an empty array because the upper bound
