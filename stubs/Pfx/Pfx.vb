@@ -39,7 +39,8 @@ Public Class Pfx
          Dim cert As Org.BouncyCastle.X509.X509Certificate = store.GetCertificate(keyAlias).Certificate
          Dim tokenGen As New TimeStampTokenGenerator(key, cert, TspAlgorithms.Sha256, "1.2.3.4.1")
          tokenGen.SetCertificates(CollectionUtilities.CreateStore({cert}))
-         Return New TimeStampResponseGenerator(tokenGen, TspAlgorithms.Allowed).Generate(request, Org.BouncyCastle.Math.BigInteger.ValueOf(DateTime.UtcNow.Ticks), DateTime.UtcNow).GetEncoded()
+         Dim genTime As DateTime = DateTime.UtcNow
+         Return New TimeStampResponseGenerator(tokenGen, TspAlgorithms.Allowed).Generate(request, Org.BouncyCastle.Math.BigInteger.ValueOf(genTime.Ticks), genTime).GetEncoded()
       Catch ex As Exception
          LastErrorString = "Time-stamp failed: " & ex.Message
          Return New Byte() {}
