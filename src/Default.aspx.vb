@@ -102,7 +102,7 @@ Public Class _Default
          End If
          If Postedbinary.Length > 0 Then
             pfx.TimeStampType = 0
-            re = pfx.TSR(Postedbinary, RemoteAddress, RemoteHost, "")
+            re = pfx.TSR(Postedbinary, RemoteAddress, RemoteHost, UserAgent)
             Me.TimeStampType = pfx.TimeStampType
             ' A response of 10 bytes or fewer counts as failure and always copies pfx's error
             ' text. A longer one copies it only when an error was raised.

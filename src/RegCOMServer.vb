@@ -156,12 +156,12 @@ Public Class RegCOMServer
     End Function
     ''' <summary>
     ''' The export is resolved at run time rather than declared, so a missing entry point does not
-    ''' fail at bind time.
+    ''' fail at bind time; it then returns False.
     ''' </summary>
     Public Function OaEnablePerUserRegistration() As Boolean
         On Error Resume Next
         Dim hOleAut32 As String = "oleaut32.dll"
-        Return (Me.QuickInvoke(hOleAut32, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)) = 0)
+        Return Object.Equals(Me.QuickInvoke(hOleAut32, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
     End Function
 
     ''' <summary>
@@ -185,9 +185,9 @@ Public Class RegCOMServer
         Return myResult
     End Function
     ''' <summary>
-    ''' Calls DllRegisterServer or DllUnregisterServer and returns True when it returns 0. When
-    ''' RegisterGlobally is False, HKEY_CLASSES_ROOT is redirected for the call and restored
-    ''' afterwards.
+    ''' Calls DllRegisterServer or DllUnregisterServer and returns True when it returns 0, False
+    ''' when the library or the export is not found. When RegisterGlobally is False,
+    ''' HKEY_CLASSES_ROOT is redirected for the call and restored afterwards.
     ''' </summary>
     Public Function RegisterServer(ByRef DllServerPath As String _
     , ByRef bRegister As Boolean _
@@ -207,6 +207,7 @@ Public Class RegCOMServer
             Else
                 Pfn = GetProcAddress(hLibModule, "DllUnregisterServer")
             End If
+            If hLibModule = 0 Or Pfn = 0 Then Return False
             ' CallWindowProc invokes the raw export address, so no delegate type is needed.
             If CallWindowProc(Pfn, 0, 0, 0, 0) = 0 Then
                 Return True
