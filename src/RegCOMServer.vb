@@ -64,24 +64,23 @@ Public Class RegCOMServer
     Public Function MapHKCLasses2HKCU(Optional ByVal HKCUSubKey As String = "Software\Classes") As Boolean
         On Error Resume Next
 
-        Dim hKey52 As Integer = 0
-        Dim ret2 As Integer = 0
+        Dim hSubKey As Integer = 0
+        Dim ret As Integer = 0
         MapHKCLasses2HKCU = False
         If HKCUSubKey = "" Then HKCUSubKey = "Software\Classes"
         If LCase(HKCUSubKey) = "null" Then
-            ret2 = RegOverridePredefKey(&H80000000, 0)
-            RegCloseKey(hKey52)
-            If ret2 = 0 Then MapHKCLasses2HKCU = True
+            ret = RegOverridePredefKey(HKEY_CLASSES_ROOT, 0)
+            RegCloseKey(hSubKey)
+            If ret = ERROR_SUCCESS Then MapHKCLasses2HKCU = True
         Else
             ' The flag is set before redirecting, so later oleaut32 calls in this process see it.
             setOAPERUSERTLIBREG()
             ' Full access is requested because registration writes through the redirected root.
-            ' 0x80000001 is HKEY_CURRENT_USER.
-            ret2 = RegOpenKeyEx(&H80000001, HKCUSubKey, 0, &H3F, hKey52)
-            If hKey52 <> 0 And ret2 = 0 Then
-                ret2 = RegOverridePredefKey(&H80000000, hKey52)
-                RegCloseKey(hKey52)
-                If ret2 = 0 Then MapHKCLasses2HKCU = True
+            ret = RegOpenKeyEx(HKEY_CURRENT_USER, HKCUSubKey, 0, KEY_ALL_ACCESS, hSubKey)
+            If hSubKey <> 0 And ret = ERROR_SUCCESS Then
+                ret = RegOverridePredefKey(HKEY_CLASSES_ROOT, hSubKey)
+                RegCloseKey(hSubKey)
+                If ret = ERROR_SUCCESS Then MapHKCLasses2HKCU = True
             End If
         End If
         Err.Clear()
@@ -160,8 +159,7 @@ Public Class RegCOMServer
     ''' </summary>
     Public Function OaEnablePerUserRegistration() As Boolean
         On Error Resume Next
-        Dim hOleAut32 As String = "oleaut32.dll"
-        Return Object.Equals(Me.QuickInvoke(hOleAut32, "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
+        Return Object.Equals(Me.QuickInvoke("oleaut32.dll", "OaEnablePerUserTLibRegistration", GetType(OaEnablePerUserTLibRegistration)), 0)
     End Function
 
     ''' <summary>
