@@ -45,7 +45,7 @@ Public Class _Default
          If value <> "" Then
             If InStr(LCase(value), "http") > 0 Then
                If InStr(LCase(value), "/") > 0 Then
-                  value = Left(value, CInt(value.Length - Len(Split(value, "/")(UBound(Split(value, "/"))))))
+                  value = Left(value, value.Length - Len(Split(value, "/")(UBound(Split(value, "/")))))
                   If curVal = "" Or LCase(Trim(value)) <> curVal Then
                      If Trim(value) <> "" Then
                         If InStr(LCase(value), "http") > 0 Then
@@ -83,9 +83,6 @@ Public Class _Default
          ' back to the request's server variables.
          On Error Resume Next
          Dim re() As Byte = {}
-         Dim c As Object = Nothing
-         Dim CurrentNR As String = ""
-         Dim tstr As String = ""
          ' Values on pfx are reset first, so a previous call's error or type is not reported
          ' again.
          pfx.LastErrorString = ""
