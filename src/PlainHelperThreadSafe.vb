@@ -187,8 +187,7 @@ Public Class PlainHelperThreadSafe
    Public Shared ReadOnly Property RandomNumberFromTo(toVal As Integer) As Integer
       Get
          On Error Resume Next
-         Dim retVal As Integer = PlainHelper.RandomNumberFromTo(toVal)
-         Return retVal
+         Return PlainHelper.RandomNumberFromTo(toVal)
       End Get
    End Property
 
